@@ -1,0 +1,59 @@
+Public Class Envio
+    Dim tempor As Threading.Timer
+    Dim userM, passM, servM As String
+    Dim Lisadjs As List(Of String)
+    Dim mensm, ProsoM, DesdeM, remM As String
+    Public Sub New(nomRemitente As String, usuario As String, password As String, servidor As String, asunto As String, mensaje As String, destinatarios As String, listaAdjuntos As List(Of String))
+        userM = usuario
+        passM = password
+        servM = servidor
+        Lisadjs = listaAdjuntos
+        mensm = mensaje
+        ProsoM = asunto
+        DesdeM = destinatarios
+        remM = nomRemitente
+    End Sub
+
+    ''' <summary>
+    ''' Returns False after any exception while building or sending, including an unreadable
+    ''' attachment file or a Nothing attachment list.
+    ''' </summary>
+    Public Function Enviar() As Boolean
+        Dim correcto As Boolean = True
+        Dim mail As New System.Net.Mail.MailMessage()
+        Dim smtp As New System.Net.Mail.SmtpClient()
+
+        Try
+            smtp.Credentials = New Net.NetworkCredential(userM, passM)
+            smtp.Host = servM
+            smtp.Port = "2525"
+            smtp.EnableSsl = True
+            ' This setting is process-wide, so every later connection in the application is
+            ' limited to TLS 1.2, not only this one.
+            System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
+
+            ' Several comma-separated addresses are accepted here, and recipients never see each
+            ' other. An empty or malformed value throws, so nothing is sent.
+            mail.Bcc.Add(DesdeM)
+            mail.From = New System.Net.Mail.MailAddress(userM, remM, System.Text.Encoding.UTF8)
+            mail.Subject = ProsoM
+            mail.SubjectEncoding = System.Text.Encoding.UTF8
+            mail.Body = mensm
+            mail.BodyEncoding = System.Text.Encoding.UTF8
+            mail.Priority = System.Net.Mail.MailPriority.High
+            mail.IsBodyHtml = False
+
+
+            For Each adj As String In Lisadjs
+                mail.Attachments.Add(New System.Net.Mail.Attachment(adj))
+            Next
+
+            smtp.Send(mail)
+        Catch ex As Exception
+            Dim resp As MsgBoxResult = MsgBox("", vbOKOnly, "")
+            correcto = False
+        End Try
+
+        Return correcto
+    End Function
+End Class
