@@ -412,7 +412,7 @@ Public Class EnviarCorreo
         ' Date and time are written as strings in the current culture's short formats.
         sql = sql & "'" & Date.Now.ToShortDateString & "',"
         sql = sql & "'" & Date.Now.ToShortTimeString & "',"
-        sql = sql & estatus_correo & ","
+        sql = sql & estado & ","
         ' -1 is the default when no client is given.
         sql = sql & cliente & ","
         sql = sql & "'" & Replace(tipo, "'", "''") & "')"

@@ -55,6 +55,18 @@ Public Class EnviarRecordatorios
         End If
     End Sub
 
+    Public Sub New(bd As ConexionBD, nomRemitente As String, usuario As String, password As String, servidor As String, asunto As String, mensaje As String, destinatarios As String, listaAdjuntos As List(Of String))
+        Me.New(bd)
+        nombreCorreo = nomRemitente
+        email_emisor = usuario
+        contraseña = password
+        smtp = servidor
+        Me.asunto = asunto
+        Me.mensaje = mensaje
+        email_admin = destinatarios
+        archivosAdjuntos = listaAdjuntos
+    End Sub
+
     Public Sub enviarRecordatorios()
         Dim enviar_HOY As Boolean = False
         Dim sqlstring As String = "SELECT * FROM registro_ejecuciones WHERE activo = 1 AND proceso = 'msgrecordatorios' and fecha1 = '"
@@ -195,7 +207,7 @@ Public Class EnviarRecordatorios
 
     Public Sub cargarCLientesCitas(cuando As Integer)
         Dim activo As Boolean = True
-        Dim consulta As String = "SELECT DISTINCT Belvetix_Clientes.codigo_cliente, Belvetix_Clientes_Citas.hora, Belvetix_Clientes_Citas.fecha FROM Belvetix_Clientes INNER JOIN Belvetix_Clientes_Citas ON Belvetix_Clientes.codigo_cliente = Belvetix_Clientes_Citas.codigo_cliente WHERE convert(varchar, Belvetix_Clientes_Citas.fecha, 103) = '" & Format(Date.Now.AddDays(cuando), foramtofechamensaje) & "' and (Belvetix_Clientes_Citas.procedida_si_no = 'False') and (Belvetix_Clientes_Citas.fecha_asistencia_cliente is null);"
+        Dim consulta As String = "SELECT DISTINCT Belvetix_Clientes.codigo_cliente, Belvetix_Clientes_Citas.hora, Belvetix_Clientes_Citas.fecha FROM Belvetix_Clientes INNER JOIN Belvetix_Clientes_Citas ON Belvetix_Clientes.codigo_cliente = Belvetix_Clientes_Citas.codigo_cliente WHERE convert(varchar, Belvetix_Clientes_Citas.fecha, 103) = '" & Format(Date.Now.AddDays(cuando), "dd/MM/yyyy") & "' and (Belvetix_Clientes_Citas.procedida_si_no = 'False') and (Belvetix_Clientes_Citas.fecha_asistencia_cliente is null);"
         Dim Dato As DataTableReader = bd.ConsultaBD_DataTableReader(consulta)
 
         Dim nombreCliente As String
@@ -274,7 +286,7 @@ Public Class EnviarRecordatorios
 
     Public Sub cargarCLientesBonos(cuando As Integer)
         Dim activo As Boolean = True
-        Dim consulta As String = "SELECT DISTINCT Belvetix_Clientes.codigo_cliente, Belvetix_Bono.fecha_caducidad_bono FROM Belvetix_Clientes INNER JOIN Belvetix_Bono ON Belvetix_Clientes.codigo_cliente = Belvetix_Bono.codigo_cliente WHERE convert(varchar, Belvetix_Bono.fecha_caducidad_bono, 103) = '" & Format(Date.Now.AddDays(cuando), foramtofechamensaje) & "';"
+        Dim consulta As String = "SELECT DISTINCT Belvetix_Clientes.codigo_cliente, Belvetix_Bono.fecha_caducidad_bono FROM Belvetix_Clientes INNER JOIN Belvetix_Bono ON Belvetix_Clientes.codigo_cliente = Belvetix_Bono.codigo_cliente WHERE convert(varchar, Belvetix_Bono.fecha_caducidad_bono, 103) = '" & Format(Date.Now.AddDays(cuando), "dd/MM/yyyy") & "';"
         Dim Datos As DataTableReader = bd.ConsultaBD_DataTableReader(consulta)
         Dim nombreCliente As String
         Dim email As String
