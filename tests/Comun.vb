@@ -10,7 +10,7 @@ Imports ServicioCorreos.ServicioCorreosWCF
 ''' sustitutos que arranca stubs/iniciar.
 ''' </summary>
 Public Module Comun
-    Public Const Cadena As String = "Host=127.0.0.1;Username=postgres;Database=clinica"
+    Public Const Cadena As String = "Host=127.0.0.1;Port=5433;Username=postgres;Database=clinica"
     Public Const CorreoClinica As String = "clinica@clinica.example"
 
     Public Function NuevaBD() As Utilidades.ConexionBD
