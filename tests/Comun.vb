@@ -38,6 +38,13 @@ Public Module Comun
         Return "p" & Guid.NewGuid.ToString("N").Substring(0, 12)
     End Function
 
+    ''' <summary>Un archivo temporal con el nombre y el contenido dados; devuelve su ruta.</summary>
+    Public Function Archivo(nombre As String, contenido As String) As String
+        Dim ruta As String = Path.Combine(Path.GetTempPath(), nombre)
+        File.WriteAllText(ruta, contenido)
+        Return ruta
+    End Function
+
     ''' <summary>Los correos que guardó el servidor del puerto dado y que contienen el texto.</summary>
     Public Function Correos(puerto As Integer, texto As String) As String()
         Return Directory.GetFiles("/tmp/servicio-correos/correos/" & puerto & "/new").

@@ -1,4 +1,3 @@
-Imports System.IO
 Imports ServicioCorreos
 
 Public Class PruebasEnviarCorreo
@@ -13,10 +12,8 @@ Public Class PruebasEnviarCorreo
         Parametros("clinica")
         Dim u As String = Unico()
         Dim destinatarios As String = u & "a@correo.example," & u & "b@correo.example"
-        Dim adjunto As String = Path.Combine(Path.GetTempPath(), u & ".txt")
-        File.WriteAllText(adjunto, "adjunto")
-        Dim logo As String = Path.Combine(Path.GetTempPath(), u & ".gif")
-        File.WriteAllText(logo, "GIF89a")
+        Dim adjunto As String = Archivo(u & ".txt", "adjunto")
+        Dim logo As String = Archivo(u & ".gif", "GIF89a")
         Dim antes As Integer = Creditos("clinica")
 
         Dim correo As New EnviarCorreo(bd, "Clínica", "Asunto" & u, "<img src=""cid:logo_programa"">", destinatarios, New List(Of String) From {adjunto}, logo)

@@ -1,4 +1,3 @@
-Imports System.IO
 Imports ServicioCorreos
 
 Public Class PruebasEnviarRecordatorios
@@ -84,8 +83,7 @@ Public Class PruebasEnviarRecordatorios
     <Fact>
     Public Sub EnviarCorreoRecordatorio_envia_por_el_25_gasta_un_credito_y_lo_registra()
         Preparar(0, 1, 30)
-        Dim adjunto As String = Path.Combine(Path.GetTempPath(), u & ".txt")
-        File.WriteAllText(adjunto, "adjunto")
+        Dim adjunto As String = Archivo(u & ".txt", "adjunto")
         Dim antes As Integer = Creditos("clinica")
         Dim recordatorio As New EnviarRecordatorios(bd, "Clínica", CorreoClinica, "clave", "mail.mensajeria.example", u, "<p>Hola</p>", Email(1), New List(Of String) From {adjunto})
         Assert.Equal(-1, recordatorio.EnviarCorreoRecordatorio())

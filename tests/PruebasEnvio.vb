@@ -1,12 +1,10 @@
-Imports System.IO
 Imports ServicioCorreos
 
 Public Class PruebasEnvio
     <Fact>
     Public Sub Enviar_manda_texto_con_adjunto_por_el_2525()
         Dim u As String = Unico()
-        Dim adjunto As String = Path.Combine(Path.GetTempPath(), u & ".txt")
-        File.WriteAllText(adjunto, "adjunto")
+        Dim adjunto As String = Archivo(u & ".txt", "adjunto")
         Dim envio As New Envio("Clínica", CorreoClinica, "clave", "mail.mensajeria.example", u, "Texto", u & "a@correo.example," & u & "b@correo.example", New List(Of String) From {adjunto})
         Assert.True(envio.Enviar())
         Dim recibido As String = Correos(2525, u).Single()
