@@ -92,7 +92,7 @@ Public Class EnviarCorreo
 
     ''' <summary>
     ''' Returns a Boolean widened to Integer: -1 when the mail was sent or when there were no
-    ''' credits, 0 when building or sending failed.
+    ''' credits, 0 when loading the parameters, the credits service, building or sending failed.
     ''' </summary>
     Public Function EnviarSendGrid() As Integer
         SyncLock bloqueo
@@ -187,8 +187,13 @@ Public Class EnviarCorreo
                     ' instance wait until it is dismissed.
                     Dim respuesta As MsgBoxResult = MsgBox("No hay créditos disponibles para enviar el correo", MsgBoxStyle.Information, "Actualización de Creditos")
                 End If
+                email.Attachments.Dispose() ' Mono's MailMessage.Dispose leaves these open
+                email.Dispose()
+                oClienteSMTP.Dispose()
                 CType(channel, IClientChannel).Close()
+                factory.Close()
             Catch ex As Exception
+                resultado = False
             End Try
             Return resultado
         End SyncLock
@@ -264,8 +269,13 @@ Public Class EnviarCorreo
                     resultado = True
                     estatus_correo = 1
                 End If
+                email.Attachments.Dispose() ' Mono's MailMessage.Dispose leaves these open
+                email.Dispose()
+                oClienteSMTP.Dispose()
                 CType(channel, IClientChannel).Close()
+                factory.Close()
             Catch ex As Exception
+                resultado = False
             End Try
             Return resultado
         End SyncLock
@@ -343,8 +353,13 @@ Public Class EnviarCorreo
                     estatus_correo = 1
                     MsgBox("No hay más créditos disponibles", MsgBoxStyle.Information, "Actualización de Creditos")
                 End If
+                email.Attachments.Dispose() ' Mono's MailMessage.Dispose leaves these open
+                email.Dispose()
+                oClienteSMTP.Dispose()
                 CType(channel, IClientChannel).Close()
+                factory.Close()
             Catch ex As Exception
+                resultado = False
             End Try
 
             Return resultado
@@ -386,6 +401,10 @@ Public Class EnviarCorreo
             End If
             clienteSMTP.Send(correo)
         Catch ex As Exception
+        Finally
+            correo.Attachments.Dispose() ' Mono's MailMessage.Dispose leaves these open
+            correo.Dispose()
+            clienteSMTP.Dispose()
         End Try
     End Sub
 

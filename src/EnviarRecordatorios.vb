@@ -333,6 +333,7 @@ Public Class EnviarRecordatorios
         If Dato.Read Then
             email = IIf(IsDBNull(Dato("email_cliente")), "", Dato("email_cliente"))
         End If
+        Dato.Close()
         Return email
     End Function
 
@@ -342,6 +343,7 @@ Public Class EnviarRecordatorios
         If Lectura.Read Then
             nombreCliente = Lectura("nombre_cliente") & " " & Lectura("apellidos_cliente")
         End If
+        Lectura.Close()
         Return nombreCliente
     End Function
 
@@ -424,7 +426,7 @@ Public Class EnviarRecordatorios
                         Correo.Credentials = New Net.NetworkCredential(email_emisor, contraseña)
                         Correo.Host = smtp
                         Correo.Port = 25
-                        Correo.EnableSsl = False
+                        Correo.EnableSsl = True
 
                         ServicePointManager.SecurityProtocol = CType(3072, SecurityProtocolType) '3072 Esta opción da soporte para TLS 1.2 que por defecto sólo pone SSL3 y TSL 1 y office365 requiere TLS 1.2
 
@@ -480,10 +482,15 @@ Public Class EnviarRecordatorios
                     re_send = 0
                     Call MsgBox("No hay correos disponibles o no se pudo comprobar la conexión.", vbExclamation + vbOKOnly + vbApplicationModal + vbMsgBoxRight, "Aviso")
                 End If
+                objeto.Attachments.Dispose() ' Mono's MailMessage.Dispose leaves these open
+                objeto.Dispose()
+                Correo.Dispose()
 
                 CType(channel, System.ServiceModel.IClientChannel).Close()
+                factory.Close()
 
             Catch e As Exception
+                enviocorreo = False
             End Try
 
             Return enviocorreo <> False
@@ -524,7 +531,7 @@ Public Class EnviarRecordatorios
                         Correo.Credentials = New Net.NetworkCredential(email_emisor, contraseña)
                         Correo.Host = smtp
                         Correo.Port = 25
-                        Correo.EnableSsl = False
+                        Correo.EnableSsl = True
 
                         ServicePointManager.SecurityProtocol = CType(3072, SecurityProtocolType) '3072 Esta opción da soporte para TLS 1.2 que por defecto sólo pone SSL3 y TSL 1 y office365 requiere TLS 1.2
 
@@ -571,10 +578,15 @@ Public Class EnviarRecordatorios
                     re_send = 0
                     Call MsgBox("No hay correos disponibles o no se pudo comprobar la conexión.", vbExclamation + vbOKOnly + vbApplicationModal + vbMsgBoxRight, "Aviso")
                 End If
+                objeto.Attachments.Dispose() ' Mono's MailMessage.Dispose leaves these open
+                objeto.Dispose()
+                Correo.Dispose()
 
                 CType(channel, System.ServiceModel.IClientChannel).Close()
+                factory.Close()
 
             Catch e As Exception
+                enviocorreo = False
             End Try
 
             Return enviocorreo <> False

@@ -52,6 +52,10 @@ Public Class Envio
         Catch ex As Exception
             Dim resp As MsgBoxResult = MsgBox("", vbOKOnly, "")
             correcto = False
+        Finally
+            mail.Attachments.Dispose() ' Mono's MailMessage.Dispose leaves these open
+            mail.Dispose()
+            smtp.Dispose()
         End Try
 
         Return correcto

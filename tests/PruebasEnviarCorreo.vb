@@ -27,6 +27,8 @@ Public Class PruebasEnviarCorreo
         Assert.Contains("cid:" & logoIncrustado, recibido)
         Assert.Equal(antes - 1, Creditos("clinica"))
         Assert.Equal(1, Historial(destinatarios))
+        ' Enviado el correo, el adjunto queda libre.
+        Archivo(u & ".txt", "otro")
     End Sub
 
     <Fact>
@@ -108,5 +110,15 @@ Public Class PruebasEnviarCorreo
         Assert.Equal(0, New EnviarCorreo(bd, "Clínica", u, "<p>Hola</p>", u & "@correo.example", faltante).EnviarSendGrid())
         Assert.Empty(Correos(587, u))
         Assert.Equal(antes, Creditos("clinica"))
+    End Sub
+
+    <Fact>
+    Public Sub Sin_base_de_datos_ningun_envio_devuelve_exito()
+        Dim u As String = Unico()
+        Dim sinBase As New Utilidades.ConexionBD(New Stubs.ConexionSqlServer(Cadena.Replace("clinica", "noexiste")))
+        Dim correo As New EnviarCorreo(sinBase, "Clínica", u, "<p>Hola</p>", u & "@correo.example", Nothing)
+        Assert.Equal(0, correo.EnviarSendGrid())
+        Assert.Equal(0, correo.EnviarRecordatorio())
+        Assert.Equal(0, correo.EnviarSendGridPromo())
     End Sub
 End Class

@@ -88,6 +88,7 @@ Public Class PruebasEnviarRecordatorios
         Dim recordatorio As New EnviarRecordatorios(bd, "Clínica", CorreoClinica, "clave", "mail.mensajeria.example", u, "<p>Hola</p>", Email(1), New List(Of String) From {adjunto})
         Assert.Equal(-1, recordatorio.EnviarCorreoRecordatorio())
         Assert.Contains(u & ".txt", Correos(25, u).Single())
+        Archivo(u & ".txt", "otro")
         Assert.Equal(antes - 1, Creditos("clinica"))
         Assert.Equal(antes - 1, recordatorio.CorreosDisponibles())
         Assert.Equal(1, Valor("select correosmkt from Belvetix_correos_mkt"))
@@ -124,5 +125,12 @@ Public Class PruebasEnviarRecordatorios
         Assert.Equal("Hola", recordatorios.LimpiarHtml("<p>Hola</p>"))
         recordatorios.GuardarRegistroCorreos("Clínica", Email(1), "Asunto", "<p>Hola</p>", 1, "Cumple")
         Assert.Equal(siguiente, Valor("select Codigo from Belvetix_Registro_correos where destinatario = @p0 and mensaje = 'Hola' and estado = 1", Email(1)))
+    End Sub
+
+    <Fact>
+    Public Sub Sin_base_de_datos_ningun_envio_devuelve_exito()
+        Dim sinBase As New Utilidades.ConexionBD(New Stubs.ConexionSqlServer(Cadena.Replace("clinica", "noexiste")))
+        Assert.Equal(0, New EnviarRecordatorios(sinBase, "Clínica", CorreoClinica, "clave", "mail.mensajeria.example", u, "<p>Hola</p>", Email(1), Nothing).EnviarCorreoRecordatorio())
+        Assert.Equal(0, New EnviarRecordatorios(sinBase, "Clínica", CorreoClinica, "clave", "mail.mensajeria.example", u, "<p>Promo</p>", Email(1), Nothing).EnviarSendGridPromo())
     End Sub
 End Class

@@ -10,6 +10,7 @@ Public Class PruebasEnvio
         Dim recibido As String = Correos(2525, u).Single()
         Assert.Contains("X-RcptTo: " & u & "a@correo.example, " & u & "b@correo.example", recibido)
         Assert.Contains("filename=" & u & ".txt", recibido)
+        Archivo(u & ".txt", "otro")
     End Sub
 
     <Fact>
