@@ -1,17 +1,17 @@
 Public Class Envio
     Dim tempor As Threading.Timer
-    Dim userM, passM, servM As String
-    Dim Lisadjs As List(Of String)
-    Dim mensm, ProsoM, DesdeM, remM As String
+    Dim usuario, password, servidor As String
+    Dim listaAdjuntos As List(Of String)
+    Dim mensaje, asunto, destinatarios, nomRemitente As String
     Public Sub New(nomRemitente As String, usuario As String, password As String, servidor As String, asunto As String, mensaje As String, destinatarios As String, listaAdjuntos As List(Of String))
-        userM = usuario
-        passM = password
-        servM = servidor
-        Lisadjs = listaAdjuntos
-        mensm = mensaje
-        ProsoM = asunto
-        DesdeM = destinatarios
-        remM = nomRemitente
+        Me.usuario = usuario
+        Me.password = password
+        Me.servidor = servidor
+        Me.listaAdjuntos = listaAdjuntos
+        Me.mensaje = mensaje
+        Me.asunto = asunto
+        Me.destinatarios = destinatarios
+        Me.nomRemitente = nomRemitente
     End Sub
 
     ''' <summary>
@@ -24,9 +24,9 @@ Public Class Envio
         Dim smtp As New System.Net.Mail.SmtpClient()
 
         Try
-            smtp.Credentials = New Net.NetworkCredential(userM, passM)
-            smtp.Host = servM
-            smtp.Port = "2525"
+            smtp.Credentials = New Net.NetworkCredential(usuario, password)
+            smtp.Host = servidor
+            smtp.Port = 2525
             smtp.EnableSsl = True
             ' This setting is process-wide, so every later connection in the application is
             ' limited to TLS 1.2, not only this one.
@@ -34,23 +34,23 @@ Public Class Envio
 
             ' Several comma-separated addresses are accepted here, and recipients never see each
             ' other. An empty or malformed value throws, so nothing is sent.
-            mail.Bcc.Add(DesdeM)
-            mail.From = New System.Net.Mail.MailAddress(userM, remM, System.Text.Encoding.UTF8)
-            mail.Subject = ProsoM
+            mail.Bcc.Add(destinatarios)
+            mail.From = New System.Net.Mail.MailAddress(usuario, nomRemitente, System.Text.Encoding.UTF8)
+            mail.Subject = asunto
             mail.SubjectEncoding = System.Text.Encoding.UTF8
-            mail.Body = mensm
+            mail.Body = mensaje
             mail.BodyEncoding = System.Text.Encoding.UTF8
             mail.Priority = System.Net.Mail.MailPriority.High
             mail.IsBodyHtml = False
 
 
-            For Each adj As String In Lisadjs
+            For Each adj As String In listaAdjuntos
                 mail.Attachments.Add(New System.Net.Mail.Attachment(adj))
             Next
 
             smtp.Send(mail)
         Catch ex As Exception
-            Dim resp As MsgBoxResult = MsgBox("", vbOKOnly, "")
+            MsgBox("", vbOKOnly, "")
             correcto = False
         Finally
             mail.Attachments.Dispose() ' Mono's MailMessage.Dispose leaves these open
