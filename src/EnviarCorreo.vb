@@ -8,7 +8,7 @@ Public Class EnviarCorreo
     Private usuarioCorreo As String
     Private passwordCorreo As String
     Private host_server As String
-    Private direccionesBcc As List(Of String)
+    Private listaAdjuntos As List(Of String)
     Private direccionesPara As String
     Private Mensaje As String
     Private Asunto As String
@@ -42,8 +42,8 @@ Public Class EnviarCorreo
         Me.passwordCorreo = "TU_PASSWORD_AQUI"
         Me.host_server = "mail.mensajeria.example"
         Me.direccionesPara = ""
-        ' This list holds attachment file paths; Nothing means no attachments.
-        Me.direccionesBcc = listaAdjuntos
+        ' Nothing means no attachments.
+        Me.listaAdjuntos = listaAdjuntos
         Me.Mensaje = mensaje
         Me.Asunto = asunto
         Me.destinatarios = destinatarios
@@ -135,10 +135,10 @@ Public Class EnviarCorreo
                         email.BodyEncoding = System.Text.Encoding.UTF8
                         email.Priority = System.Net.Mail.MailPriority.High
                         email.IsBodyHtml = True
-                        ' direccionesBcc holds attachment file paths; a missing file throws here
-                        ' and aborts the send before any credit is spent.
-                        If Not IsNothing(direccionesBcc) Then
-                            For Each archivo As String In direccionesBcc
+                        ' A missing attachment file throws here and aborts the send before any
+                        ' credit is spent.
+                        If Not IsNothing(listaAdjuntos) Then
+                            For Each archivo As String In listaAdjuntos
                                 email.Attachments.Add(New Attachment(archivo))
                             Next
                         End If
@@ -151,7 +151,7 @@ Public Class EnviarCorreo
                                 ' characters, the Guid's 36 characters minus its 4 hyphens. This
                                 ' rewrites the field itself, so later calls on this instance and
                                 ' the history record see the new id, not the placeholder.
-                                Mensaje = Mensaje.Replace("cid:logo_programa", Convert.ToString("cid:") & contentID)
+                                Mensaje = Mensaje.Replace("cid:logo_programa", "cid:" & contentID)
                                 Dim htmlView As AlternateView = AlternateView.CreateAlternateViewFromString(Mensaje, Nothing, System.Net.Mime.MediaTypeNames.Text.Html)
                                 Dim imageLink As LinkedResource
                                 ' The content type is always image/gif, whatever the file holds;
@@ -163,12 +163,11 @@ Public Class EnviarCorreo
                                 email.AlternateViews.Add(htmlView)
                             End If
                         End If
-                        Dim res As Integer
                         ' Credits are spent only after SMTP accepts the message; if
                         ' ActualizarCreditos then throws, the mail is already out but the catch
                         ' reports failure and no history row is written.
                         oClienteSMTP.Send(email)
-                        res = channel.ActualizarCreditos(remitente_celula, True)
+                        channel.ActualizarCreditos(remitente_celula, True)
 
                         Dim query As String = "El Servicio de correos envió un correo"
                         query &= " y actualizó los creditos"
@@ -185,7 +184,7 @@ Public Class EnviarCorreo
                     estatus_correo = 1
                     ' The message box blocks while the lock is held, so other sends from any
                     ' instance wait until it is dismissed.
-                    Dim respuesta As MsgBoxResult = MsgBox("No hay créditos disponibles para enviar el correo", MsgBoxStyle.Information, "Actualización de Creditos")
+                    MsgBox("No hay créditos disponibles para enviar el correo", MsgBoxStyle.Information, "Actualización de Creditos")
                 End If
                 email.Attachments.Dispose() ' Mono's MailMessage.Dispose leaves these open
                 email.Dispose()
@@ -235,15 +234,15 @@ Public Class EnviarCorreo
                         email.BodyEncoding = System.Text.Encoding.UTF8
                         email.Priority = System.Net.Mail.MailPriority.High
                         email.IsBodyHtml = True
-                        If Not IsNothing(direccionesBcc) Then
-                            For Each archivo As String In direccionesBcc
+                        If Not IsNothing(listaAdjuntos) Then
+                            For Each archivo As String In listaAdjuntos
                                 email.Attachments.Add(New Attachment(archivo))
                             Next
                         End If
                         If rutaImagen.Length > 0 Then
                             If Mensaje.Contains("cid:logo_programa") Then
                                 Dim contentID As String = Guid.NewGuid.ToString.Replace("-", "") ' Creamos un Guid para la imagen
-                                Mensaje = Mensaje.Replace("cid:logo_programa", Convert.ToString("cid:") & contentID)
+                                Mensaje = Mensaje.Replace("cid:logo_programa", "cid:" & contentID)
                                 Dim htmlView As AlternateView = AlternateView.CreateAlternateViewFromString(Mensaje, Nothing, System.Net.Mime.MediaTypeNames.Text.Html)
                                 Dim imageLink As LinkedResource
                                 imageLink = New LinkedResource(rutaImagen, System.Net.Mime.MediaTypeNames.Image.Gif)
@@ -253,9 +252,8 @@ Public Class EnviarCorreo
                                 email.AlternateViews.Add(htmlView)
                             End If
                         End If
-                        Dim res As Integer
                         oClienteSMTP.Send(email)
-                        res = channel.ActualizarCreditos(remitente_celula, True)
+                        channel.ActualizarCreditos(remitente_celula, True)
 
                         Dim query As String = "El Servicio de correos envió un correo"
                         query &= " y actualizó los creditos"
@@ -321,15 +319,15 @@ Public Class EnviarCorreo
                         email.BodyEncoding = System.Text.Encoding.UTF8
                         email.Priority = System.Net.Mail.MailPriority.High
                         email.IsBodyHtml = True
-                        If Not IsNothing(direccionesBcc) Then
-                            For Each archivo As String In direccionesBcc
+                        If Not IsNothing(listaAdjuntos) Then
+                            For Each archivo As String In listaAdjuntos
                                 email.Attachments.Add(New Attachment(archivo))
                             Next
                         End If
                         If rutaImagen.Length > 0 Then
                             If Mensaje.Contains("cid:logo_programa") Then
                                 Dim contentID As String = Guid.NewGuid.ToString.Replace("-", "") ' Creamos un Guid para la imagen
-                                Mensaje = Mensaje.Replace("cid:logo_programa", Convert.ToString("cid:") & contentID)
+                                Mensaje = Mensaje.Replace("cid:logo_programa", "cid:" & contentID)
                                 Dim htmlView As AlternateView = AlternateView.CreateAlternateViewFromString(Mensaje, Nothing, System.Net.Mime.MediaTypeNames.Text.Html)
                                 Dim imageLink As LinkedResource
                                 imageLink = New LinkedResource(rutaImagen, System.Net.Mime.MediaTypeNames.Image.Gif)
@@ -341,7 +339,7 @@ Public Class EnviarCorreo
                         End If
                         oClienteSMTP.Send(email)
                         'Actualizamos creditos
-                        Dim res As Integer = bd.GrabacionBD("exec spActualizaCreditos 1")
+                        bd.GrabacionBD("exec spActualizaCreditos 1")
                         GuardarRegistroCorreos(Remitente, destinatarios, Asunto, Mensaje, estatus_correo, nom_promocion)
                         'Excepciones
                     Catch ex As Exception
@@ -394,8 +392,8 @@ Public Class EnviarCorreo
             correo.BodyEncoding = System.Text.Encoding.UTF8
             correo.Priority = System.Net.Mail.MailPriority.High
             correo.IsBodyHtml = True
-            If Not IsNothing(direccionesBcc) Then
-                For Each archivo As String In direccionesBcc
+            If Not IsNothing(listaAdjuntos) Then
+                For Each archivo As String In listaAdjuntos
                     correo.Attachments.Add(New Attachment(archivo))
                 Next
             End If
@@ -421,7 +419,6 @@ Public Class EnviarCorreo
         If msg.Length > 1500 Then
             msg = msg.Substring(0, 1500)
         End If
-        sql = ""
         ' Values are positional, so their order must match the column order of Historial_correo.
         sql = "insert into Historial_correo values (" & id_historial & ","
         sql = sql & "'" & Replace(remitente, "'", "''") & "',"
@@ -443,8 +440,7 @@ Public Class EnviarCorreo
             ' Strips from each "<" to the next ">" or to the end of the text: "a<b>c" gives "ac"
             ' and "5 < 6" gives "5 ". Entities such as &nbsp; are kept; a null input makes Replace
             ' throw and yields an empty string.
-            Dim str As String = System.Text.RegularExpressions.Regex.Replace(html, "<[^>]*(>|$)", "")
-            Return str
+            Return System.Text.RegularExpressions.Regex.Replace(html, "<[^>]*(>|$)", "")
         Catch exp As Exception
             Return String.Empty
         End Try
