@@ -33,7 +33,7 @@ Public Class EnviarRecordatorios
     Dim emailproveedor As String = ""
     Dim direccion As String = ""
     Dim emailClinica As String = ""
-    Dim re_send As Integer
+    Dim estatus_correo As Integer
     Dim correolibre As Integer = 0
     Dim imagen As String = ""
     Dim tipoCorreo As String
@@ -41,7 +41,7 @@ Public Class EnviarRecordatorios
     Dim nlistapersonas As New List(Of Persona)
     Dim nlistapersonascitas As New List(Of Persona)
     Dim nlistapersonasbonos As New List(Of Persona)
-    Dim foramtofechamensaje As String = "dddd d "" de ""MMMM"
+    Dim formatoFechaMensaje As String = "dddd d "" de ""MMMM"
     Dim CorreoRE As EnviarCorreo
 
     Friend WithEvents mThreadCarga As Thread
@@ -51,7 +51,7 @@ Public Class EnviarRecordatorios
     Public Sub New(bd As ConexionBD)
         Me.bd = bd
         If LCase(bd._conexion.ConnectionString).Contains("data source=equipo-dev\dev1") Or LCase(bd._conexion.ConnectionString).Contains("data source=dev2") Then
-            foramtofechamensaje = "dddd dd "" de ""MMMM"
+            formatoFechaMensaje = "dddd dd "" de ""MMMM"
         End If
     End Sub
 
@@ -73,7 +73,6 @@ Public Class EnviarRecordatorios
         Dim Lectura As DataTableReader
         Dim consulta As String
         Dim update As String
-        Dim hoy As String
         consulta = sqlstring & Date.Now.ToShortDateString & "';"
 
         Lectura = bd.ConsultaBD_DataTableReader(consulta)
@@ -85,9 +84,8 @@ Public Class EnviarRecordatorios
 
         Dim actualizacion As String = "UPDATE registro_ejecuciones SET Fecha1 = '"
         update = actualizacion & Date.Now.AddDays(1) & "' WHERE proceso = 'msgrecordatorios' and activo = 1;"
-        hoy = "Update_BD_Local"
         bd.Update_BD_Local("registro_ejecuciones", update, "", False,
-                           hoy, False, "", "", "", 0)
+                           "Update_BD_Local", False, "", "", "", 0)
 
 
         If enviar_HOY Then
@@ -172,7 +170,6 @@ Public Class EnviarRecordatorios
 
     Public Function MensajeCumple(nomCli As String) As String
         Dim mensajetx As String
-        mensajetx = ""
         mensajetx = "<p><b>" & nombreRemitente & "</b></p><p>Hola, " & nomCli & ". Ha llegado su día, ¡Felicidades! <br><br>Hoy es un día especial y merece la pena celebrarlo por todo lo alto y si, además, nos da la posibilidad de hacer un regalo, mejor que mejor.<br><br> Por eso desde la clínica queremos regalarle un cambio de imagen, probar uno de nuestros tratamientos y sobre todo, queremos que lo celebre con nosotros. Le esperamos para reservarle una cita.<br><br>" & firma & "</p>"
         Return mensajetx
     End Function
@@ -321,7 +318,6 @@ Public Class EnviarRecordatorios
 
     Public Function MensajeBonos(nomcli As String, fecha As String) As String
         Dim mensajetx As String
-        mensajetx = ""
         mensajetx = "<p>" & nombreRemitente & "</p><p>Me he enterado que su bono caducó en " & fecha & ". Ojalá haya tomado un merecido descanso durante este tiempo y pueda retomar sus Tratamientos con toda la energía posible. Si ha sido así no dude en comunicarse con nosotros para sacar una cita y continuar con su tratamiento estaré más que encantado de saber de usted.<br><br>" & firma & "</p>"
         Return mensajetx
     End Function
@@ -418,7 +414,7 @@ Public Class EnviarRecordatorios
 
                 Dim objeto As New MailMessage
                 Dim Correo As New SmtpClient
-                re_send = 0
+                estatus_correo = 0
                 'Comprobamos que todo lo necesario está listo para enviarse
                 If correolibre > 0 Then
 
@@ -428,7 +424,7 @@ Public Class EnviarRecordatorios
                         Correo.Port = 25
                         Correo.EnableSsl = True
 
-                        ServicePointManager.SecurityProtocol = CType(3072, SecurityProtocolType) '3072 Esta opción da soporte para TLS 1.2 que por defecto sólo pone SSL3 y TSL 1 y office365 requiere TLS 1.2
+                        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12 ' Esta opción da soporte para TLS 1.2 que por defecto sólo pone SSL3 y TLS 1 y office365 requiere TLS 1.2
 
                         objeto.Bcc.Add(email_admin)
 
@@ -449,7 +445,7 @@ Public Class EnviarRecordatorios
                         If imagen.Length > 7 Then
                             If mensaje.Contains("cid:myimageid") Then
                                 Dim LinkedImage_ID As String = System.Guid.NewGuid.ToString().Replace("-", "")
-                                mensaje = mensaje.Replace("cid:myimageid", String.Concat(Convert.ToString("cid:"), LinkedImage_ID))
+                                mensaje = mensaje.Replace("cid:myimageid", String.Concat("cid:", LinkedImage_ID))
                                 Dim MyView As AlternateView
                                 MyView = AlternateView.CreateAlternateViewFromString(mensaje, Nothing, System.Net.Mime.MediaTypeNames.Text.Html)
                                 Dim LinkedimageFile As LinkedResource
@@ -463,23 +459,23 @@ Public Class EnviarRecordatorios
 
                         Correo.Send(objeto)
 
-                        Dim remove As Integer = channel.ActualizarCreditos(Ident_correo, 1)
+                        channel.ActualizarCreditos(Ident_correo, True)
                         Dim update As String
                         update = "UPDATE Belvetix_correos_mkt SET correos = correos-1, "
                         update &= "correosmkt = correosmkt+1 WHERE correos > 0;"
                         bd.Update_BD_Local("Belvetix_correos_mkt", update, "", False,
                              "", False, "", "", "", 0)
 
-                        Call GuardarRegistroCorreos(nombreCorreo, email_admin, asunto, mensaje, re_send, tipoCorreo, -1)
+                        Call GuardarRegistroCorreos(nombreCorreo, email_admin, asunto, mensaje, estatus_correo, tipoCorreo, -1)
 
                     Catch ex As Exception
                         enviocorreo = False
-                        re_send = 0
+                        estatus_correo = 0
                     End Try
 
                 Else
                     enviocorreo = False
-                    re_send = 0
+                    estatus_correo = 0
                     Call MsgBox("No hay correos disponibles o no se pudo comprobar la conexión.", vbExclamation + vbOKOnly + vbApplicationModal + vbMsgBoxRight, "Aviso")
                 End If
                 objeto.Attachments.Dispose() ' Mono's MailMessage.Dispose leaves these open
@@ -493,7 +489,7 @@ Public Class EnviarRecordatorios
                 enviocorreo = False
             End Try
 
-            Return enviocorreo <> False
+            Return enviocorreo
         End SyncLock
 
     End Function
@@ -523,7 +519,7 @@ Public Class EnviarRecordatorios
 
                 Dim objeto As New MailMessage
                 Dim Correo As New SmtpClient
-                re_send = 0
+                estatus_correo = 0
                 'Comprobamos que todo lo necesario está listo para enviarse
                 If correolibre > 0 Then
 
@@ -533,7 +529,7 @@ Public Class EnviarRecordatorios
                         Correo.Port = 25
                         Correo.EnableSsl = True
 
-                        ServicePointManager.SecurityProtocol = CType(3072, SecurityProtocolType) '3072 Esta opción da soporte para TLS 1.2 que por defecto sólo pone SSL3 y TSL 1 y office365 requiere TLS 1.2
+                        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12 ' Esta opción da soporte para TLS 1.2 que por defecto sólo pone SSL3 y TLS 1 y office365 requiere TLS 1.2
 
                         objeto.Bcc.Add(email_admin)
 
@@ -554,7 +550,7 @@ Public Class EnviarRecordatorios
                         If imagen.Length > 7 Then
                             If mensaje.Contains("cid:myimageid") Then
                                 Dim LinkedImage_ID As String = System.Guid.NewGuid.ToString().Replace("-", "")
-                                mensaje = mensaje.Replace("cid:myimageid", String.Concat(Convert.ToString("cid:"), LinkedImage_ID))
+                                mensaje = mensaje.Replace("cid:myimageid", String.Concat("cid:", LinkedImage_ID))
                                 Dim MyView As AlternateView
                                 MyView = AlternateView.CreateAlternateViewFromString(mensaje, Nothing, System.Net.Mime.MediaTypeNames.Text.Html)
                                 Dim LinkedimageFile As LinkedResource
@@ -570,12 +566,12 @@ Public Class EnviarRecordatorios
 
                     Catch ex As Exception
                         enviocorreo = False
-                        re_send = 0
+                        estatus_correo = 0
                     End Try
 
                 Else
                     enviocorreo = False
-                    re_send = 0
+                    estatus_correo = 0
                     Call MsgBox("No hay correos disponibles o no se pudo comprobar la conexión.", vbExclamation + vbOKOnly + vbApplicationModal + vbMsgBoxRight, "Aviso")
                 End If
                 objeto.Attachments.Dispose() ' Mono's MailMessage.Dispose leaves these open
@@ -589,7 +585,7 @@ Public Class EnviarRecordatorios
                 enviocorreo = False
             End Try
 
-            Return enviocorreo <> False
+            Return enviocorreo
         End SyncLock
 
     End Function
